@@ -41,6 +41,7 @@ Public Class Engine
         Dim mcm = CType(msg, IMethodCallMessage)
         Dim oResult As Object = Nothing
         Dim strName = mcm.MethodName
+        Dim tReturn = CType(mcm.MethodBase, MethodInfo).ReturnType
         If strName = "Load" Then
             m_hWnd = mcm.Args(0)
             oResult = True
@@ -50,8 +51,8 @@ Public Class Engine
             Go(mcm.Args(0))
         ElseIf strName.StartsWith("add_") Then
             m_dicEvents(strName.Substring(4)) = mcm.Args(0)
-        ElseIf CType(mcm.MethodBase, MethodInfo).ReturnType.IsPrimitive Then
-            oResult = Activator.CreateInstance(CType(mcm.MethodBase, MethodInfo).ReturnType)
+        ElseIf tReturn.IsPrimitive Then
+            oResult = Activator.CreateInstance(tReturn)
         End If
         Return New ReturnMessage(oResult, Nothing, 0, mcm.LogicalCallContext, mcm)
     End Function
