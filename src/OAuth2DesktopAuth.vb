@@ -275,7 +275,7 @@ Public Class OAuth2DesktopAuth
 
     ''' <summary>
     ''' This returns Nothing when WebAuthorizeComplete gives no bundle. It throws on a state
-    ''' mismatch or an empty code.
+    ''' mismatch, an empty code, or when the provider needs WebView2 and it is not installed.
     ''' </summary>
     Public Function Authorize(ByVal oabProvider As OAuth2ApiBase, ByVal Optional wOwner As IWin32Window = Nothing, ByVal Optional blnClearCookies As Boolean = False) As OAuth2AuthorizeResponse
         Dim uStartUrl As Uri
@@ -328,6 +328,7 @@ Public Class OAuth2DesktopAuth
         ' Passing an owner centres the form on the parent window, and no owner centres it on the
         ' screen.
         Using frmAuth As AuthForm = GetAuthForm(WebView2ProfileFolder, sSize, wOwner IsNot Nothing, blnAllowIE, blnClearCookies)
+            If frmAuth Is Nothing Then Throw New OAuth2Exception("The WebView2 runtime is not installed.")
             frmAuth.InitialUri = uInitialUri
             frmAuth.RedirectUri = uRedirectUri
 

@@ -43,10 +43,10 @@ Module Tests
                      End Function)
             Return Authorize(New OAuth2Xero With {.AuthorizeUrl = SERVER, .ClientId = ""}) Is Nothing AndAlso strSeen = "Sign-in error {Width=838, Height=684}"
         End Function)
-        Check("Authorize with OAuth2Microsoft and no WebView2 uses WebBrowser and returns a code and the state sent", Function()
+        Check("Authorize with no WebView2: WebBrowser returns a code and the state sent for OAuth2Microsoft, others throw", Function()
             SetWebView2Version(Nothing)
             Dim aoBundle = Authorize(New OAuth2Microsoft With {.AuthorizeUrl = SERVER})
-            Return aoBundle.Code.Length = 32 AndAlso Guid.TryParse(aoBundle.State, Nothing)
+            Return aoBundle.Code.Length = 32 AndAlso Guid.TryParse(aoBundle.State, Nothing) AndAlso Throws(Sub() Authorize(New OAuth2Xero With {.AuthorizeUrl = SERVER}), "The WebView2 runtime is not installed.")
         End Function)
         Check("ShowWebView2Download: True for Download, False for Cancel", Function()
             WhenOpen(Function(frm) Click(frm.CancelButton))
