@@ -41,6 +41,12 @@ Public Class OAuth2DesktopAuth
         ''' means a login saved in the profile folder is not reused.
         ''' </summary>
         Private Sub m_wvView_CoreWebView2InitializationCompleted(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2InitializationCompletedEventArgs) Handles m_wvView.CoreWebView2InitializationCompleted
+            ' Without a core there is nothing to show, so the form closes as if the user had.
+            If Not e.IsSuccess Then
+                Me.Close()
+                Return
+            End If
+
             If (m_blnClearCookies) Then
                 m_wvView.CoreWebView2.CookieManager.DeleteAllCookies()
             End If

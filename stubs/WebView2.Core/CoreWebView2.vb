@@ -26,6 +26,7 @@ Public Class CoreWebView2NavigationStartingEventArgs
 End Class
 
 Public Class CoreWebView2InitializationCompletedEventArgs
+    Public ReadOnly Property IsSuccess As Boolean = True
 End Class
 
 Public Class CoreWebView2Environment
