@@ -290,8 +290,8 @@ Public Class OAuth2DesktopAuth
         Dim strState As String = Guid.NewGuid().ToString()
         uStartUrl = oabProvider.WebAuthorizeGetUrl(strState)
 
-        uStartUrl = PerformWebAuth(uStartUrl, New Uri(oabProvider.RedirectUri), GetWindowSize(oabProvider), wOwner, GetAllowIE(oabProvider), blnClearCookies)
-        Dim aoBundle As OAuth2AuthorizeResponse = OAuth2ApiBase.WebAuthorizeComplete(uStartUrl)
+        Dim uResultUri As Uri = PerformWebAuth(uStartUrl, New Uri(oabProvider.RedirectUri), GetWindowSize(oabProvider), wOwner, GetAllowIE(oabProvider), blnClearCookies)
+        Dim aoBundle As OAuth2AuthorizeResponse = OAuth2ApiBase.WebAuthorizeComplete(uResultUri)
         If aoBundle IsNot Nothing Then
             ' The state sent out must come back unchanged. A mismatch means the response does not
             ' belong to this request, so it is rejected even when it carries a code.
